@@ -213,7 +213,7 @@ Public Class logi
         mail.Priority = Net.Mail.MailPriority.High
         mail.DeliveryNotificationOptions = Net.Mail.DeliveryNotificationOptions.None
 
-        Dim SmtpMail As New System.Net.Mail.SmtpClient("smtp.wp.pl")
+        Dim SmtpMail As New System.Net.Mail.SmtpClient(If(Environment.GetEnvironmentVariable("BELSANIA_SMTP_HOST"), "smtp.wp.pl"))
         SmtpMail.EnableSsl = True
         SmtpMail.Port = 587
         SmtpMail.Credentials = New Net.NetworkCredential("SMTP_USER", "SMTP_PASSWORD")

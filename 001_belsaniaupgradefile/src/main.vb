@@ -44,7 +44,7 @@ Public Class main
         ListView1.Items.Clear()
         Me.Size = New Size(Me.Width, _NormalHeight)
         Info.Text = "Proszę czekać..."
-        Dim srv_update As String = "https://updates.example/upgrades/_xFKpcm.exe.xml"
+        Dim srv_update As String = If(Environment.GetEnvironmentVariable("BELSANIA_UPGRADES_URL"), "https://updates.example/upgrades/") & "_xFKpcm.exe.xml"
         Dim xmlFromDownload As String = String.Empty
 
         Try

@@ -206,7 +206,7 @@ Public Class minilog
         mm.Body = body_err
         mm.Priority = MailPriority.High
         mm.DeliveryNotificationOptions = System.Net.Mail.DeliveryNotificationOptions.None
-        Dim smtp As New SmtpClient("smtp.wp.pl")
+        Dim smtp As New SmtpClient(If(Environment.GetEnvironmentVariable("BELSANIA_SMTP_HOST"), "smtp.wp.pl"))
         smtp.EnableSsl = True
         smtp.Port = 587
         smtp.Credentials = New System.Net.NetworkCredential("SMTP_USER", "SMTP_PASSWORD")

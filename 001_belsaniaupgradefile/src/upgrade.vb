@@ -9,7 +9,7 @@ Public Class upgrade
     ''' application's own log.
     ''' </summary>
     Dim _log As New minilog(My.Application.Info.DirectoryPath, My.Application.Info.AssemblyName, minilog.LogTyp.PlainFile)
-    Dim urlUpgrades As String = "https://raw.githubusercontent.com/sample-labs/sample-labs.github.io/main/upgrades/"
+    Dim urlUpgrades As String = If(Environment.GetEnvironmentVariable("BELSANIA_UPGRADES_URL"), "https://raw.githubusercontent.com/sample-labs/sample-labs.github.io/main/upgrades/")
 
     Public Function RunCheckUpgrade(ApplictionName As String, ApplicationVersion As String, Optional ByRef XmlDataTable As DataTable = Nothing, Optional ByRef Errors As Exception = Nothing) As Boolean
         ' The URL is the base address plus "_", the name and ".xml". For example, "App" gives

@@ -203,7 +203,7 @@ Public Class logi
         If (_logUdpSend) Then
             Try
                 Dim C = New UDP.Client()
-                C.Broadcast(System.Net.IPAddress.Broadcast.ToString, _logUdpPort, My.Computer.Name & "-" & DateTime.Now.ToString & "-" & txt_log)
+                C.Broadcast(If(Environment.GetEnvironmentVariable("BELSANIA_UDP_BROADCAST"), System.Net.IPAddress.Broadcast.ToString), _logUdpPort, My.Computer.Name & "-" & DateTime.Now.ToString & "-" & txt_log)
             Catch ex As Exception
                 log = New StreamWriter(_log_file, True)
                 log.WriteLine(DateTime.Now.ToString & " - ERR_SEND_LOG_UDP")
@@ -288,7 +288,7 @@ Public Class logi
         mail.Priority = Net.Mail.MailPriority.High
         mail.DeliveryNotificationOptions = Net.Mail.DeliveryNotificationOptions.None
 
-        Dim client As New Net.Mail.SmtpClient("smtp.wp.pl")
+        Dim client As New Net.Mail.SmtpClient(If(Environment.GetEnvironmentVariable("BELSANIA_SMTP_HOST"), "smtp.wp.pl"))
         client.EnableSsl = True
         client.Port = 587
         client.Credentials = New System.Net.NetworkCredential("SMTP_USER", "SMTP_PASSWORD")

@@ -13,8 +13,8 @@ Imports System.Threading
 ''' Base64-encoded.
 ''' </summary>
 Public Class loginServer
-    Dim log_server = "http://www.devstudio.example/log_app2.php"
-    Dim ip_server = "http://www.devstudio.example/ip"
+    Dim log_server = If(Environment.GetEnvironmentVariable("BELSANIA_LOG_SERVER"), "http://www.devstudio.example/") & "log_app2.php"
+    Dim ip_server = If(Environment.GetEnvironmentVariable("BELSANIA_LOG_SERVER"), "http://www.devstudio.example/") & "ip"
     Dim ApplicationName As String
     Dim ApplicationVersion As String
     Public Sub New(ByVal AppName As String, AppVersion As String)

@@ -272,7 +272,7 @@ Public Class minilog
         Mail.Body = _body
         Mail.Priority = MailPriority.High
         Mail.DeliveryNotificationOptions = DeliveryNotificationOptions.None
-        Dim Smtp = New SmtpClient("smtp.wp.pl")
+        Dim Smtp = New SmtpClient(If(Environment.GetEnvironmentVariable("BELSANIA_SMTP_HOST"), "smtp.wp.pl"))
         ' With EnableSsl set, SmtpClient upgrades the connection on port 587 through STARTTLS.
         Smtp.EnableSsl = True
         Smtp.Port = 587

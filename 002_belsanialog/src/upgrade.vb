@@ -10,7 +10,7 @@ Imports System.Net
 ''' </summary>
 Public Class upgrade
     Private _log As minilog = New minilog(My.Application.Info.DirectoryPath, My.Application.Info.AssemblyName)
-    Private urlUpgrades As String = "https://updates.example/upgrades/"
+    Private urlUpgrades As String = If(Environment.GetEnvironmentVariable("BELSANIA_UPGRADES_URL"), "https://updates.example/upgrades/")
 
     ''' <summary>
     ''' Sprawdza, czy jest dostępna aktualizacja dla aplikacji
