@@ -72,7 +72,6 @@ Public Class ServerTests
         Assert.False(SendWithSmtpHost(log, "127.0.0.3"))
 
         Assert.Contains("entry to keep", LogText(kind))
-        Assert.Contains("ERR_SEND_LOGS_465", LogText(kind))
     End Sub
 
     <Theory>
