@@ -34,11 +34,7 @@ Public Class StandInServers
         Dim certificate As String = Path.GetFullPath(Path.Combine(Bin(""), "..", "..", "..", "..", "stubs", "cert", "standin.pfx"))
         server = Process.Start("mono", $"""{Bin("standin.exe")}"" ""{Folder}"" {port} ""{certificate}"" 127.0.0.1:587 127.0.0.1:465 127.0.0.2:465")
         Url = $"http://127.0.0.1:{port}/"
-        Dim waited As Integer = 0
-        While Not Answers(port) AndAlso waited < 100
-            Threading.Thread.Sleep(100)
-            waited += 1
-        End While
+        WaitUntil(Function() Answers(port), 10)
         Environment.SetEnvironmentVariable("BELSANIA_UPGRADES_URL", Url)
         Environment.SetEnvironmentVariable("BELSANIA_LOG_SERVER", Url)
         Environment.SetEnvironmentVariable("BELSANIA_SMTP_HOST", "localhost")
@@ -53,6 +49,16 @@ Public Class StandInServers
         Catch ex As SocketException
             Return False
         End Try
+    End Function
+
+    ''' <summary>Polls the condition every tenth of a second until it holds or the seconds pass.</summary>
+    Public Shared Function WaitUntil(condition As Func(Of Boolean), seconds As Integer) As Boolean
+        Dim until As DateTime = DateTime.Now.AddSeconds(seconds)
+        While Not condition()
+            If DateTime.Now > until Then Return False
+            Threading.Thread.Sleep(100)
+        End While
+        Return True
     End Function
 
     ''' <summary>A file built beside the tests.</summary>

@@ -41,10 +41,7 @@ Public Class UpdaterTests
     ''' <summary>Waits for the text in the updater's log beside it, and returns the log.</summary>
     Private Function WaitForLog(text As String) As String
         Dim logFile As String = Path.Combine(folder, "belsania.upgrade.file.log")
-        For i As Integer = 1 To 600
-            If File.Exists(logFile) AndAlso File.ReadAllText(logFile).Contains(text) Then Return File.ReadAllText(logFile)
-            Threading.Thread.Sleep(100)
-        Next
+        If StandInServers.WaitUntil(Function() File.Exists(logFile) AndAlso File.ReadAllText(logFile).Contains(text), 60) Then Return File.ReadAllText(logFile)
         Throw New TimeoutException(text & " not in the log: " & If(File.Exists(logFile), File.ReadAllText(logFile), "no log"))
     End Function
 
@@ -168,21 +165,17 @@ Public Class UpdaterTests
 
     ''' <summary>The updater's window, as the window manager lists it.</summary>
     Private Function WaitForWindow() As String
-        For i As Integer = 1 To 100
-            Dim list As New ProcessStartInfo("wmctrl", "-l") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-            Dim windows As String = Process.Start(list).StandardOutput.ReadToEnd()
-            If windows.Length > 0 Then Return windows.Split(" "c)(0)
-            Threading.Thread.Sleep(100)
-        Next
+        Dim list As New ProcessStartInfo("wmctrl", "-l") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim windows As String = ""
+        If StandInServers.WaitUntil(Function()
+                                        windows = Process.Start(list).StandardOutput.ReadToEnd()
+                                        Return windows.Length > 0
+                                    End Function, 10) Then Return windows.Split(" "c)(0)
         Throw New TimeoutException("no window")
     End Function
 
     Private Shared Sub WaitForFile(file As String)
-        For i As Integer = 1 To 200
-            If IO.File.Exists(file) Then Return
-            Threading.Thread.Sleep(100)
-        Next
-        Assert.True(IO.File.Exists(file), file & " was not written")
+        Assert.True(StandInServers.WaitUntil(Function() IO.File.Exists(file), 20), file & " was not written")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
