@@ -91,7 +91,7 @@ Public Class UpdaterTests
         Dim newApp As Byte() = app.Concat(Text.Encoding.ASCII.GetBytes("NEW")).ToArray()
         File.WriteAllBytes(Here("_app.exe"), newApp)
 
-        Updater("app.exe")
+        WaitForExit(Updater("app.exe"))
 
         Dim log As String = WaitForLog("INF_START_PROCESS: " & Here("app.exe"))
         Assert.Contains("INF_UPGRADE_THREAD_COMPLETED", log)

@@ -226,7 +226,6 @@ Public Class main
 
     Private Sub update_ProgressChanged(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles update.ProgressChanged
         Info.Text = e.UserState
-        Application.DoEvents()
     End Sub
 
     Private Sub update_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles update.RunWorkerCompleted
