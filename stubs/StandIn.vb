@@ -1,11 +1,12 @@
 ' STAND-IN, not part of the product: small working replacements, on this machine, for the servers
 ' that the belsania code talks to and that can't be had here.
 '   HTTP on 127.0.0.1:<port>: the update server (GET of any file under <folder>) and the log server
-'   (GET /ip answers the caller's address; POST /log_app2.php decodes its Base64 fields, appends
-'   them as one line to <folder>/log_app2.txt and answers with that line).
+'   (GET /ip answers the caller's address; POST /log_app2.php decodes its form fields, '+' as a
+'   space, then their Base64, appends them as one line to <folder>/log_app2.txt and answers with
+'   that line).
 '   SMTP on each <address:port> (127.0.0.1:587 and 127.0.0.1:465 when none is given): EHLO with
-'   STARTTLS and AUTH LOGIN/PLAIN, MAIL, RCPT, DATA; each message is saved whole as one file in
-'   <folder>/mail.
+'   STARTTLS and AUTH LOGIN/PLAIN (refused before STARTTLS), MAIL, RCPT, DATA; each message is
+'   saved whole as one file in <folder>/mail.
 ' Usage: mono standin.exe <folder> <http port> <certificate.pfx> [address:port ...]
 ' The settings BELSANIA_UPGRADES_URL, BELSANIA_LOG_SERVER and BELSANIA_SMTP_HOST point the code here.
 Imports System.IO
@@ -67,7 +68,7 @@ Module StandIn
                 Dim fields As New List(Of String)
                 For Each pair As String In form.Split({"&"c}, StringSplitOptions.RemoveEmptyEntries)
                     Dim keyValue As String() = pair.Split({"="c}, 2)
-                    Dim value As String = Encoding.UTF8.GetString(Convert.FromBase64String(Uri.UnescapeDataString(keyValue(1))))
+                    Dim value As String = Encoding.UTF8.GetString(Convert.FromBase64String(WebUtility.UrlDecode(keyValue(1))))
                     fields.Add(keyValue(0) & "=" & value)
                 Next
                 Dim line As String = String.Join(vbTab, fields)
@@ -118,7 +119,9 @@ Module StandIn
                         writer = New StreamWriter(stream, Latin1) With {.AutoFlush = True, .NewLine = vbCrLf}
                         secure = True
                     Case "AUTH"
-                        If words(1).ToUpperInvariant() = "PLAIN" Then
+                        If Not secure Then
+                            writer.WriteLine("538 Encryption required for requested authentication mechanism")
+                        ElseIf words(1).ToUpperInvariant() = "PLAIN" Then
                             ' PLAIN carries "authzid NUL user NUL password", now or after a 334.
                             Dim token As String = If(words.Length > 2, words(2), Ask(reader, writer, ""))
                             user = Encoding.UTF8.GetString(Convert.FromBase64String(token)).Split(ChrW(0))(1)
@@ -126,7 +129,7 @@ Module StandIn
                             user = Encoding.UTF8.GetString(Convert.FromBase64String(Ask(reader, writer, "VXNlcm5hbWU6")))
                             Ask(reader, writer, "UGFzc3dvcmQ6")
                         End If
-                        writer.WriteLine("235 Authenticated as " & user)
+                        If user IsNot Nothing Then writer.WriteLine("235 Authenticated as " & user)
                     Case "MAIL"
                         If user Is Nothing Then
                             writer.WriteLine("530 Authentication required")

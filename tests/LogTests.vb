@@ -11,10 +11,20 @@ Public Class LogTests
 
     Private ReadOnly folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "belsania-log-" & Guid.NewGuid().ToString("N"))).FullName
 
-    ''' <summary>A logi or a minilog (they share no type, so the tests call them late bound).</summary>
+    ''' <summary>A logi or a minilog of the library, or the updater's copy of one ("001 logi"), in the
+    ''' folder given (they share no type, so the tests call them late bound).</summary>
+    Friend Shared Function NewLog(kind As String, logFolder As String, name As String, Optional xml As Boolean = False, Optional limit As Long = 512 * 1024) As Object
+        Dim type As Integer = If(xml, 1, 0)
+        Select Case kind
+            Case "logi" : Return New logi(logFolder, name, type, limit)
+            Case "minilog" : Return New minilog(logFolder, name, type, limit)
+            Case "001 logi" : Return New belsania.upgrade.file.logi(logFolder, name, type, limit)
+            Case Else : Return New belsania.upgrade.file.minilog(logFolder, name, type, limit)
+        End Select
+    End Function
+
     Private Function NewLog(kind As String, name As String, Optional xml As Boolean = False, Optional limit As Long = 512 * 1024) As Object
-        If kind = "logi" Then Return New logi(folder, Path.Combine(folder, name), If(xml, logi.LogTyp.XmlFile, logi.LogTyp.PlainFile), limit)
-        Return New minilog(folder, Path.Combine(folder, name), If(xml, minilog.LogTyp.XmlFile, minilog.LogTyp.PlainFile), limit)
+        Return NewLog(kind, folder, name, xml, limit)
     End Function
 
     <Theory>
@@ -33,6 +43,18 @@ Public Class LogTests
         Dim entries As String() = lines.Skip(1).Select(Function(line) Regex.Match(line, "^\S.* - (.*)$").Groups(1).Value).ToArray()
         Assert.Equal({"first", "Save [Denied] ", "Denied", "text only"}, entries)
         Assert.True(File.Exists(Path.Combine(folder, "Other.log")))
+    End Sub
+
+    <Theory>
+    <InlineData("logi")>
+    <InlineData("minilog")>
+    Public Sub LogThatCannotBeCreatedThrowsNothing(kind As String)
+        Dim log As Object = NewLog(kind, Path.Combine(folder, "missing"), "App")
+
+        log.dodaj("entry")
+        log.dodaj(New Exception("Denied"), "Save")
+
+        Assert.Empty(Directory.GetFiles(folder, "*", SearchOption.AllDirectories))
     End Sub
 
     <Theory>

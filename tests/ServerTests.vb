@@ -8,9 +8,9 @@ Imports Xunit
 Public Class ServerTests
 
     Private ReadOnly servers As StandInServers
-    ' The logs are written relative to the current folder; SendLogsViaMail mails and deletes those of
-    ' the program's folder. Both are the folder of the tests.
-    Private ReadOnly programFolder As String = AppDomain.CurrentDomain.BaseDirectory
+    ' SendLogsViaMail mails and deletes the logs of the program's folder, the folder of the tests; the
+    ' logs are written there, and it is the current folder too.
+    Private Shared ReadOnly programFolder As String = AppDomain.CurrentDomain.BaseDirectory
 
     Public Sub New(servers As StandInServers)
         Me.servers = servers
@@ -18,8 +18,7 @@ Public Class ServerTests
     End Sub
 
     Private Shared Function NewLog(kind As String) As Object
-        If kind = "logi" Then Return New logi("", "mail-" & kind)
-        Return New minilog("", "mail-" & kind)
+        Return LogTests.NewLog(kind, programFolder, "mail-" & kind)
     End Function
 
     Private Shared Function LogText(kind As String) As String
@@ -52,9 +51,9 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub LogiTriesPort465WithoutTlsWhen587DoesNotAnswer()
-        ' The stand-in answers on 127.0.0.2 at port 465 alone.
-        Dim log As New logi("", "mail-logi")
+    Public Sub LogiTriesPort465OverTlsWhen587DoesNotAnswer()
+        ' The stand-in answers on 127.0.0.2 at port 465 alone, and takes AUTH only after STARTTLS.
+        Dim log As Object = NewLog("logi")
         Dim before As String() = servers.Mails()
 
         Assert.True(SendWithSmtpHost(log, "127.0.0.2"))
@@ -65,17 +64,20 @@ Public Class ServerTests
     <Theory>
     <InlineData("logi")>
     <InlineData("minilog")>
-    Public Sub SendLogsViaMailWithoutMailServerKeepsTheLogs(kind As String)
+    Public Sub SendLogsViaMailWithoutMailServerKeepsTheLogsOpenToWrite(kind As String)
         Dim log As Object = NewLog(kind)
         log.dodaj("entry to keep")
 
         Assert.False(SendWithSmtpHost(log, "127.0.0.3"))
 
+        log.dodaj("entry after the send")
         Assert.Contains("entry to keep", LogText(kind))
+        Assert.Contains("entry after the send", LogText(kind))
     End Sub
 
     <Theory>
     <InlineData("1.2.4", True, False)>
+    <InlineData("2.0", True, False)>
     <InlineData("1.2.3", False, False)>
     <InlineData("1.2.x", False, True)>
     Public Sub RunCheckUpgradeComparesTheServerVersion(serverVersion As String, newer As Boolean, failed As Boolean)
@@ -90,9 +92,13 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub UpgradeCheckWithNothingOnTheServerIsLoggedAndFalse()
+    Public Sub UpgradeCheckWithNoTableFromTheServerIsFalse()
         Dim table As DataTable = Nothing
+        Dim errors As Exception = Nothing
+        File.WriteAllText(Path.Combine(servers.Folder, "_not-xml.exe.xml"), "not xml")
 
+        Assert.False(New upgrade().RunCheckUpgrade("not-xml.exe", "1.0.0.0", table, errors))
+        Assert.NotNull(errors)
         Assert.False(New upgrade().RunCheckUpgrade("not-served.exe", "1.0.0.0", table))
         Assert.Equal(0, table.Rows.Count)
         Assert.Equal("0.0.0.0", New upgrade().CheckAppVersion("not-served.exe"))
@@ -111,11 +117,12 @@ Public Class ServerTests
 
     <Fact>
     Public Sub SendInfoReportsTheApplicationToTheLogServer()
-        Dim answer As String = New loginServer("Zamówienia", "2.1.0").SendInfo()
+        ' Its Base64 form, WmFtw7N3aWVuaWF+MQ==, holds a plus sign.
+        Dim answer As String = New loginServer("Zamówienia~1", "2.1.0").SendInfo()
 
         Dim stored As String = File.ReadAllLines(Path.Combine(servers.Folder, "log_app2.txt")).Last()
         Assert.Equal(stored, answer)
-        Assert.Equal({"ip=127.0.0.1", "work=", "app=Zamówienia", "app_ver=2.1.0"}, stored.Split(ControlChars.Tab).Take(4))
+        Assert.Equal({"ip=127.0.0.1", "work=", "app=Zamówienia~1", "app_ver=2.1.0"}, stored.Split(ControlChars.Tab).Take(4))
         Assert.EndsWith(vbTab & "user=" & Environment.MachineName & vbTab & "domain=" & Environment.MachineName, stored)
     End Sub
 End Class

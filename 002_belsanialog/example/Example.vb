@@ -9,8 +9,8 @@ Imports belsania.log
 Module Example
 
     Sub Main()
-        ' logi and minilog write relative to the current folder, and SendLogsViaMail mails the logs
-        ' of the program's folder: both are this program's folder.
+        ' logi and minilog write in the folder they are given, and SendLogsViaMail mails the logs of
+        ' the program's folder: both are this program's folder, made the current one for the reads.
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
 
         Dim log As New logi(Environment.CurrentDirectory, "example")

@@ -62,8 +62,8 @@ Public Class Client
 
 
     ''' <summary>
-    ''' Uses a new UdpClient on every call. Parse and send errors go only to Debug output, so
-    ''' callers never see them. Subnet must be a literal IP address.
+    ''' Uses a new UdpClient on every call and closes it after the send. Parse and send errors go
+    ''' only to Debug output, so callers never see them. Subnet must be a literal IP address.
     ''' </summary>
     Public Sub Broadcast(ByVal Subnet As String, ByVal Port As Integer, ByVal Msg As String)
         'Create our Client object for sending data to the server.
@@ -80,6 +80,8 @@ Public Class Client
 
             Debug.WriteLine(ex.Message)
 
+        Finally
+            Sender.Close()
         End Try
     End Sub
 

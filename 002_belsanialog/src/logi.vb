@@ -39,14 +39,14 @@ Public Class logi
     Public Sub New(AppPatch As String, AppName As String, Optional LogType As LogTyp = LogTyp.PlainFile, Optional MaxLogSizeInBytes As Long = (512 * 1024))
         _appName = AppName
         patch = AppPatch
-        ' The path is built from AppName only, so a bare name resolves against the current working
-        ' directory.
         _log_file = AppName
         _logType = LogType
         ' Any ".exe" in the name is replaced, so "App.exe" becomes "App.log". A name already
         ' containing ".log" is kept, and "App" becomes "App.log".
         If _log_file.Contains(".exe") Then _log_file = _log_file.Replace(".exe", ".log")
         If Not _log_file.Contains(".log") Then _log_file = _log_file & ".log"
+        ' The log lies in the application's folder, AppPatch.
+        _log_file = Path.Combine(patch, _log_file)
 
         _logSizeLimit = MaxLogSizeInBytes
 
@@ -126,10 +126,10 @@ Public Class logi
     ''' </summary>
     Public Function dodaj(ex As Exception, Optional txtInfo As String = "")
         If _logType = LogTyp.PlainFile Then
-            ' This call is outside the Try, so a failure to rotate or create the file reaches the
-            ' caller. XML logging never rotates.
-            Call CheckLogSize()
+            ' A failure to rotate or create the file goes to the console too. XML logging never
+            ' rotates.
             Try
+                Call CheckLogSize()
                 Dim txt_log As String = String.Empty
                 If Not IsNothing(ex) Then txt_log = txt_log & ex.Message
                 ' A Nothing txtInfo throws here, and the entry is lost to the console. With
@@ -167,8 +167,8 @@ Public Class logi
     Public Function dodaj(txtInfo As String)
         If _logType = LogTyp.PlainFile Then
 
-            Call CheckLogSize()
             Try
+                Call CheckLogSize()
                 Dim txt_log As String = String.Empty
 
                 txt_log = txtInfo
@@ -302,8 +302,9 @@ Public Class logi
             Console.WriteLine("LogSendMailAttachmentsLogError:" & ex.Message)
         End Try
         Try
-            ' Rotated files such as "App.log.0.log" also match *.log, so they are attached twice.
+            ' Rotated files such as "App.log.0.log" also match *.log and are attached above already.
             For Each file As String In Directory.GetFiles(My.Application.Info.DirectoryPath, _appName & ".log.*")
+                If file.EndsWith(".log") Then Continue For
 
                 Dim data As New System.Net.Mail.Attachment(file)
                 mail.Attachments.Add(data)
@@ -333,12 +334,12 @@ Public Class logi
             Call dodaj(ex, "ERR_SEND_LOGS")
             Console.WriteLine("LogSendMailUsingSslError:" & ex.Message)
         End Try
-        ' The fallback reuses the same message and credentials on port 465 without TLS.
+        ' The fallback reuses the same message and credentials on port 465, with TLS too.
         If (err) Then
             'try plain auth
             Try
                 Console.WriteLine("LogSendMailUsingPlainAuth")
-                client.EnableSsl = False
+                client.EnableSsl = True
                 client.Port = 465
                 client.Send(mail)
                 err = False
@@ -349,6 +350,8 @@ Public Class logi
 
             End Try
         End If
+        ' The attachments hold the mailed files open until they are disposed.
+        mail.Attachments.Dispose()
         If (err) Then
             Return False
         Else

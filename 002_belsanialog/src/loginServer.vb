@@ -53,13 +53,13 @@ Public Class loginServer
         ' get a .NET web requestObject which can be used to make web connection
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         ' Each value is UTF-8 encoded and then Base64, so "abc" becomes "YWJj".
-        Dim post_data As String = "&ip=" & Uri.EscapeUriString(StringToBase64(ip)) _
-            & "&work=" & Uri.EscapeUriString(StringToBase64(venc)) _
-            & "&app=" & Uri.EscapeUriString(StringToBase64(os)) _
-            & "&app_ver=" & Uri.EscapeUriString(StringToBase64(user)) _
-            & "&os_ver=" & Uri.EscapeUriString(StringToBase64(other)) _
-            & "&user=" & Uri.EscapeUriString(StringToBase64(comp)) _
-            & "&domain=" & Uri.EscapeUriString(StringToBase64(domain))
+        Dim post_data As String = "&ip=" & Uri.EscapeDataString(StringToBase64(ip)) _
+            & "&work=" & Uri.EscapeDataString(StringToBase64(venc)) _
+            & "&app=" & Uri.EscapeDataString(StringToBase64(os)) _
+            & "&app_ver=" & Uri.EscapeDataString(StringToBase64(user)) _
+            & "&os_ver=" & Uri.EscapeDataString(StringToBase64(other)) _
+            & "&user=" & Uri.EscapeDataString(StringToBase64(comp)) _
+            & "&domain=" & Uri.EscapeDataString(StringToBase64(domain))
 
         ' convert the query string passed to a byte array
         Dim byteQueryString As Byte() = System.Text.Encoding.ASCII.GetBytes(post_data)
@@ -96,6 +96,7 @@ Public Class loginServer
 
         ' read the result
         result = sr.ReadToEnd().Trim()
+        response.Close()
 
         ' clear the byte array just to be nice
         byteQueryString = Nothing
@@ -111,8 +112,8 @@ Public Class loginServer
     End Function
 
     ''' <summary>
-    ''' Sends a GET with a fresh cookie container and returns the trimmed body, or an empty string
-    ''' when the request or the read fails.
+    ''' Sends a GET with a fresh cookie container and returns the trimmed body. A failed request or
+    ''' read throws, so that the caller falls back on its own value.
     ''' </summary>
     Private Function get_http(urlString As String, Optional USER_AGENT_NAME As String = "belsania_sys_EF", Optional timeout As Integer = 10000) As String
         Dim cookieContainer As New Net.CookieContainer()
@@ -140,6 +141,7 @@ Public Class loginServer
             If ex.Message = "The operation has timed out" Then
 
             End If
+            Throw
         End Try
         Return respData
     End Function

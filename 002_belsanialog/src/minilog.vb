@@ -47,6 +47,8 @@ Public Class minilog
         ' ".log" is kept.
         If _log_file.Contains(".exe") Then _log_file = _log_file.Replace(".exe", ".log")
         If Not _log_file.Contains(".log") Then _log_file += ".log"
+        ' The log lies in the application's folder, AppPatch.
+        _log_file = Path.Combine(patch, _log_file)
         _logSizeLimit = MaxLogSizeInBytes
     End Sub
 
@@ -131,8 +133,8 @@ Public Class minilog
         ' and empty when neither is given. Only PlainFile and XmlFile write; other log types drop
         ' the entry. The result is always Nothing.
         If _logType = LogTyp.PlainFile Then
-            Call CheckLogSize()
             Try
+                Call CheckLogSize()
                 Dim _StackTrace As String = String.Empty
                 If Not IsNothing(ex) Then
                     _StackTrace += ex.Message
@@ -175,8 +177,8 @@ Public Class minilog
     Public Function dodaj(txtInfo As String)
         ' Same rules as the overload above, with the text written as given.
         If _logType = LogTyp.PlainFile Then
-            Call CheckLogSize()
             Try
+                Call CheckLogSize()
                 Dim _StackTrace As String = String.Empty
                 _StackTrace = txtInfo
                 Call writeToPlainFile(_StackTrace)
@@ -292,7 +294,9 @@ Public Class minilog
         End Try
 
         Try
+            ' Rotated files such as "App.log.0.log" are attached above already.
             For Each _File As String In Directory.GetFiles(My.Application.Info.DirectoryPath, _appName + ".log.*")
+                If _File.EndsWith(".log") Then Continue For
                 Dim Attachmi As System.Net.Mail.Attachment
                 Attachmi = New System.Net.Mail.Attachment(_File)
                 Mail.Attachments.Add(Attachmi)
@@ -348,6 +352,8 @@ Public Class minilog
                 Console.WriteLine("LogSendMailUsingPlainAuthError: " + ex.Message)
             End Try
         End If
+        ' The attachments hold the mailed files open until they are disposed.
+        Mail.Attachments.Dispose()
         ' When both attempts fail, the method returns False and leaves every log file in place.
         If noerror Then
             Return False

@@ -32,21 +32,24 @@ Public Class upgrade
         End Try
 
         ' When the download failed, _text is still empty, which yields a table without rows and a
-        ' False result.
+        ' False result. An answer that is not XML, or holds no table, goes to Errors.
         XmlDataTable = New DataTable()
-        XmlDataTable = DataTableFromXmlString(_text)
+        Try
+            XmlDataTable = DataTableFromXmlString(_text)
+        Catch ex As Exception
+            Errors = ex
+            Return False
+        End Try
 
         If XmlDataTable.Rows.Count > 0 Then
-            ' Both versions lose their dots and compare as whole integers, e.g. "1.2.3" gives 123
-            ' and "1.3.0" gives 130, so an update is reported. Non-digit text, or digits beyond
-            ' Integer range, throw here; the method then returns False with the exception in
-            ' Errors.
-            If ApplicationVersion.Contains(".") Then ApplicationVersion = ApplicationVersion.Replace(".", String.Empty)
+            ' Both versions compare part by part, e.g. "1.10" is older than "2.0", so an update is
+            ' reported. Text that is not a version throws here; the method then returns False with
+            ' the exception in Errors.
             Try
                 ' The server version is taken from the second column of the first row of the
                 ' downloaded table.
-                Dim NowVersion As Integer = CInt(XmlDataTable.Rows(0).Item(1).ToString.Replace(".", String.Empty))
-                Dim LocalVersion As Integer = CInt(ApplicationVersion)
+                Dim NowVersion As Version = New Version(XmlDataTable.Rows(0).Item(1).ToString)
+                Dim LocalVersion As Version = New Version(ApplicationVersion)
 
                 If LocalVersion < NowVersion Then
                     Return True
@@ -99,12 +102,13 @@ Public Class upgrade
         Dim req As System.Net.HttpWebRequest = System.Net.WebRequest.Create(url)
         ' GetResponse throws on connection errors and on non-success HTTP statuses; the callers in
         ' this class catch that and log it.
-        Dim resp As System.Net.WebResponse = req.GetResponse()
-        Dim stream As System.IO.Stream = resp.GetResponseStream()
-        Dim sr As System.IO.StreamReader = New System.IO.StreamReader(stream)
-        Dim s As String = sr.ReadToEnd()
-        stream.Close()
-        Return s
+        Using resp As System.Net.WebResponse = req.GetResponse()
+            Dim stream As System.IO.Stream = resp.GetResponseStream()
+            Dim sr As System.IO.StreamReader = New System.IO.StreamReader(stream)
+            Dim s As String = sr.ReadToEnd()
+            stream.Close()
+            Return s
+        End Using
     End Function
 
     Private Function DataTableFromXmlFile(file_patch As string) As DataTable
