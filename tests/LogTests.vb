@@ -30,6 +30,8 @@ Public Class LogTests
     <Theory>
     <InlineData("logi")>
     <InlineData("minilog")>
+    <InlineData("001 logi")>
+    <InlineData("001 minilog")>
     Public Sub PlainLogHasHeaderThenTimeAndTextLines(kind As String)
         Dim log As Object = NewLog(kind, "App.exe")
         log.dodaj("first")
@@ -48,6 +50,8 @@ Public Class LogTests
     <Theory>
     <InlineData("logi")>
     <InlineData("minilog")>
+    <InlineData("001 logi")>
+    <InlineData("001 minilog")>
     Public Sub LogThatCannotBeCreatedThrowsNothing(kind As String)
         Dim log As Object = NewLog(kind, Path.Combine(folder, "missing"), "App")
 

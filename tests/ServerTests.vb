@@ -64,6 +64,8 @@ Public Class ServerTests
     <Theory>
     <InlineData("logi")>
     <InlineData("minilog")>
+    <InlineData("001 logi")>
+    <InlineData("001 minilog")>
     Public Sub SendLogsViaMailWithoutMailServerKeepsTheLogsOpenToWrite(kind As String)
         Dim log As Object = NewLog(kind)
         log.dodaj("entry to keep")

@@ -60,15 +60,15 @@ Public Class UpdaterTests
     End Sub
 
     <Theory>
-    <InlineData("")>
-    <InlineData("app upgrade")>
-    Public Sub UpgradeAllFilesReplacesANewerFileFromTheServer(arguments As String)
-        ServeNewLibrary("1.0.0.1")
+    <InlineData("", "1.0.0.1")>
+    <InlineData("app upgrade", "1.1")>
+    Public Sub UpgradeAllFilesReplacesANewerFileFromTheServer(arguments As String, version As String)
+        ServeNewLibrary(version)
 
         Updater(arguments)
 
         Dim log As String = WaitForLog("INF_REPLACE_UPGRADE_APP")
-        Assert.Contains("UPGRADE_FOUND: belsanialog.dll from version 1.0.0.0 to 1.0.0.1", log)
+        Assert.Contains("UPGRADE_FOUND: belsanialog.dll from version 1.0.0.0 to " & version, log)
         Assert.Contains("INF_COMPLETED_DOWNLOAD_FILE: TOTAL:1", log)
         Assert.Equal(newLibrary, File.ReadAllBytes(Here("belsanialog.dll")))
         Assert.False(File.Exists(Here("_belsanialog.dll")))
@@ -77,11 +77,17 @@ Public Class UpdaterTests
     <Fact>
     Public Sub UpgradeAllFilesWithNothingNewerChangesNothing()
         ServeNewLibrary("1.0.0.0")
+        ' A dll without a version, and answers of the update server that are not XML.
+        File.WriteAllText(Here("notes.dll"), "no version")
+        File.WriteAllText(Path.Combine(servers.Folder, "_xFKpcm.exe.xml"), "not xml")
+        File.WriteAllText(Path.Combine(servers.Folder, "_belsaniaupgradefile.exe.xml"), "not xml")
 
         Updater()
 
         Dim log As String = WaitForLog("INF_COMPLETED_DOWNLOAD_FILE: TOTAL:0")
         Assert.Contains("UPGRADE_NOT_FOUND: belsanialog.dll version: 1.0.0.0", log)
+        Assert.Contains("UPGRADE_NOT_FOUND: notes.dll", log)
+        Assert.Contains("UPGRADE_NOT_FOUND: belsaniaupgradefile.exe version: 1.0.0.0", log)
         Assert.Equal(library, File.ReadAllBytes(Here("belsanialog.dll")))
     End Sub
 

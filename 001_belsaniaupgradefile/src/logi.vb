@@ -20,11 +20,11 @@ Public Class logi
         patch = AppPatch
         _log_file = AppName
         _logType = LogType
-        ' The log path comes from AppName alone, not AppPatch, so it is relative to the current
-        ' directory. For example, "tool.exe" becomes "tool.log" and "tool" becomes "tool.log"; a
-        ' name that already contains ".log" gets no suffix.
+        ' The log lies in AppPatch, named after AppName. For example, "tool.exe" becomes "tool.log"
+        ' and "tool" becomes "tool.log"; a name that already contains ".log" gets no suffix.
         If _log_file.Contains(".exe") Then _log_file = _log_file.Replace(".exe", ".log")
         If Not _log_file.Contains(".log") Then _log_file += ".log"
+        _log_file = Path.Combine(patch, _log_file)
         ' This replaces the 2 MB field default. The constructor default is 512 KB (524288 bytes),
         ' and rotation happens only when the file is strictly larger.
         _logSizeLimit = MaxLogSizeInBytes
@@ -85,9 +85,9 @@ Public Class logi
     Public Function dodaj(ByVal ex As Exception, Optional ByVal txtInfo As String = "")
         'log
         If _logType = LogTyp.PlainFile Then
-            CheckLogSize()
             'plain file
             Try
+                CheckLogSize()
                 Dim tmp As String = String.Empty
                 If Not IsNothing(ex) Then tmp += ex.Message
                 If txtInfo.Length > 0 Then
@@ -118,9 +118,9 @@ Public Class logi
     End Function
     Public Function dodaj(ByVal txtInfo As String)
         If _logType = LogTyp.PlainFile Then
-            CheckLogSize()
             'plain file
             Try
+                CheckLogSize()
                 Dim tmp As String = String.Empty
                 tmp = txtInfo
                 writeToPlainFile(tmp)
@@ -233,6 +233,7 @@ Public Class logi
         Try
             'logi .log.x
             For Each a As String In IO.Directory.GetFiles(My.Application.Info.DirectoryPath, _appName & ".log.*")
+                If a.EndsWith(".log") Then Continue For
                 Dim data As New System.Net.Mail.Attachment(a)
                 mail.Attachments.Add(data)
             Next
@@ -278,6 +279,8 @@ Public Class logi
                 Console.WriteLine("LogSendMailUsingPlainAuthError: " & ex1.Message)
             End Try
         End If
+        ' The attachments hold the mailed files open until they are disposed.
+        mail.Attachments.Dispose()
 
         If SslEr Then
             ' On failure nothing is deleted, so the same logs are sent again on the next call.

@@ -54,7 +54,11 @@ Public Class main
         End Try
 
         Dim dt_main_upgrade As DataTable = Nothing
-        If xmlFromDownload.Length > 0 Then dt_main_upgrade = DataTableFromXmlString(xmlFromDownload)
+        Try
+            If xmlFromDownload.Length > 0 Then dt_main_upgrade = DataTableFromXmlString(xmlFromDownload)
+        Catch ex As Exception
+            Dim errmsg As String = ex.Message
+        End Try
 
         If My.Application.CommandLineArgs.Count > 0 Then
             Try
@@ -116,7 +120,7 @@ Public Class main
             dodaj_log("ERR_PROCESS_LISTS_" & ex.Message)
             Return False
         End Try
-        Return True
+        Return False
     End Function
 
     Public Function dodaj_log(ByVal txt As String)
@@ -209,6 +213,7 @@ Public Class main
                 IO.File.Move(fi.DirectoryName & "\" & "_" & fi.Name, fi.DirectoryName & "\" & fi.Name)
             Catch ex As Exception
                 dodaj_log("ERR_MOVE_APP_" & ex.Message)
+                Exit Sub
             End Try
         Else
             dodaj_log("ERR_MOVE_APP_NOTFOUND:_" & fi.Name)
@@ -389,7 +394,7 @@ Public Class main
                 itm.Name = fi.Name
                 itm.Checked = True
                 itm.SubItems.Add(fi.Name)
-                itm.SubItems.Add(appVersion.FileVersion.ToString)
+                itm.SubItems.Add(appVersion.FileVersion)
 
                 If fi.Name.Substring(0, 1) = "_" Then
                     dodaj_log("INF_SKIP_FILE_CHECK: " & fi.Name)
@@ -399,14 +404,14 @@ Public Class main
                         dodaj_log("ERR_SKIP_FILE_REMOVE: " & fi.Name)
                     End Try
                 Else
-                    Dim _version As String = appVersion.FileVersion.ToString
+                    Dim _version As String = appVersion.FileVersion
                     Dim _new_file_name As String = fi.Name
                     If appVersion.OriginalFilename = fi.Name Then
                         _new_file_name = fi.Name
                     Else
                         _new_file_name = appVersion.OriginalFilename
                     End If
-                    If up.RunCheckUpgrade(_new_file_name, appVersion.FileVersion.ToString, dt_up, Nothing) Then
+                    If up.RunCheckUpgrade(_new_file_name, appVersion.FileVersion, dt_up, Nothing) Then
                         Dim fileUrl As String = "0"
                         If dt_up.Rows.Count > 0 Then
                             Try
@@ -429,9 +434,9 @@ Public Class main
                                 End If
                             End If
                         End If
-                        dodaj_log("UPGRADE_FOUND: " & fi.Name & " from version " & appVersion.FileVersion.ToString & " to " & _version)
+                        dodaj_log("UPGRADE_FOUND: " & fi.Name & " from version " & appVersion.FileVersion & " to " & _version)
                     Else
-                        dodaj_log("UPGRADE_NOT_FOUND: " & fi.Name & " version: " & appVersion.FileVersion.ToString)
+                        dodaj_log("UPGRADE_NOT_FOUND: " & fi.Name & " version: " & appVersion.FileVersion)
                     End If
                     itm.SubItems.Add(_version)
                     itm.SubItems.Add("OK")
@@ -522,10 +527,12 @@ next_upgrade_file:
         Dim result As String
 
         Dim req As HttpWebRequest = WebRequest.Create(url)
-        Dim stream As System.IO.Stream = req.GetResponse().GetResponseStream()
-        Dim reader As New StreamReader(stream)
-        result = reader.ReadToEnd
-        stream.Close()
+        Using response As WebResponse = req.GetResponse()
+            Dim stream As System.IO.Stream = response.GetResponseStream()
+            Dim reader As New StreamReader(stream)
+            result = reader.ReadToEnd
+            stream.Close()
+        End Using
         Return result
     End Function
 

@@ -34,13 +34,13 @@ Public Class minilog
     Public Sub New(AppPatch As String, AppName As String, Optional LogType As LogTyp = LogTyp.PlainFile, Optional MaxLogSizeInBytes As Long = 512 * 1024)
         _appName = AppName
         patch = AppPatch
-        ' Only a file name is stored here, not a path, so the log is opened relative to the
-        ' current directory. For example, "App.exe" becomes "App.log", and "App" also becomes
-        ' "App.log".
+        ' The log lies in AppPatch, named after AppName. For example, "App.exe" becomes "App.log",
+        ' and "App" also becomes "App.log".
         _log_file = AppName
         _logType = LogType
         If _log_file.Contains(".exe") Then _log_file = _log_file.Replace(".exe", ".log")
         If Not _log_file.Contains(".log") Then _log_file = _log_file & ".log"
+        _log_file = Path.Combine(patch, _log_file)
         _logSizeLimit = MaxLogSizeInBytes
     End Sub
 
@@ -101,8 +101,8 @@ Public Class minilog
     ''' </summary>
     Public Function dodaj(ex As Exception, Optional txtInfo As String = "")
         If _logType = LogTyp.PlainFile Then
-            CheckLogSize()
             Try
+                CheckLogSize()
                 Dim str As String = String.Empty
                 If Not IsNothing(ex) Then str = str & ex.Message
                 If txtInfo.Length > 0 Then
@@ -130,8 +130,8 @@ Public Class minilog
     End Function
     Public Function dodaj(txtInfo As String)
         If _logType = LogTyp.PlainFile Then
-            CheckLogSize()
             Try
+                CheckLogSize()
                 Dim str As String = String.Empty
                 str = txtInfo
                 writeToPlainFile(str)
@@ -220,7 +220,9 @@ Public Class minilog
             Console.WriteLine("LogSendMailAttachmentsLogError:" & ex.Message)
         End Try
         Try
+            ' Rotated files such as "App.log.0.log" are attached above already.
             For Each _file As String In Directory.GetFiles(My.Application.Info.DirectoryPath, _appName & ".log.*")
+                If _file.EndsWith(".log") Then Continue For
                 Dim attachment As System.Net.Mail.Attachment
                 attachment = New System.Net.Mail.Attachment(_file)
                 mm.Attachments.Add(attachment)
@@ -264,8 +266,9 @@ Public Class minilog
                 Console.WriteLine("LogSendMailUsingPlainAuthError: " & ex2.Message)
             End Try
         End If
-        ' After a failed send, the message is not disposed and no logs are deleted, so they can be
-        ' sent again later.
+        ' The attachments hold the mailed files open until they are disposed. After a failed send,
+        ' no logs are deleted, so they can be sent again later.
+        mm.Attachments.Dispose()
         If errorFlag = True Then
             Return False
         Else

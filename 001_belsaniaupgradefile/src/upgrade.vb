@@ -23,21 +23,22 @@ Public Class upgrade
         End Try
         XmlDataTable = New DataTable
         ' A failed download leaves an empty string. That yields an empty table, so the method
-        ' returns False.
-        XmlDataTable = DataTableFromXmlString(XmlDataString)
+        ' returns False. An answer that is not XML, or holds no table, goes to Errors.
+        Try
+            XmlDataTable = DataTableFromXmlString(XmlDataString)
+        Catch ex As Exception
+            Errors = ex
+            Return False
+        End Try
 
         If XmlDataTable.Rows.Count > 0 Then
-            If ApplicationVersion.Contains(".") Then
-                ApplicationVersion = ApplicationVersion.Replace(".", String.Empty)
-            End If
-
             Try
-                ' The version in the second column of the first row has its dots removed and is
-                ' read as an integer. For example, "1.2.3" becomes 123, and an installed "1.2.2"
-                ' becomes 122, so the method returns True. If the conversion fails, the exception
-                ' goes to Errors and the method returns False.
-                Dim LastVer As Integer = XmlDataTable.Rows(0).Item(1).ToString.Replace(".", String.Empty)
-                Dim InstallVer As Integer = ApplicationVersion
+                ' The version in the second column of the first row is compared part by part with
+                ' the installed one. For example, "1.2.3" is newer than an installed "1.2.2", and
+                ' "2.0" newer than "1.10", so the method returns True. If the conversion fails, the
+                ' exception goes to Errors and the method returns False.
+                Dim LastVer As Version = New Version(XmlDataTable.Rows(0).Item(1).ToString)
+                Dim InstallVer As Version = New Version(ApplicationVersion)
                 If InstallVer < LastVer Then Return True
             Catch ex As Exception
                 Errors = ex
@@ -75,11 +76,13 @@ Public Class upgrade
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
         ServicePointManager.Expect100Continue = True
         Dim req As HttpWebRequest = WebRequest.Create(url)
-        Dim resp As Stream = req.GetResponse().GetResponseStream()
-        Dim sr As New StreamReader(resp)
-        Dim readHtmlCode As String = sr.ReadToEnd()
-        resp.Close()
-        Return readHtmlCode
+        Using response As WebResponse = req.GetResponse()
+            Dim resp As Stream = response.GetResponseStream()
+            Dim sr As New StreamReader(resp)
+            Dim readHtmlCode As String = sr.ReadToEnd()
+            resp.Close()
+            Return readHtmlCode
+        End Using
     End Function
     Private Function DataTableFromXmlFile(file_patch As String) As DataTable
         Dim dt As DataTable = Nothing
