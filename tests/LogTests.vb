@@ -4,7 +4,7 @@ Imports System.Xml.Linq
 Imports belsania.log
 Imports Xunit
 
-''' <summary>L1, L2 and L6: the logs of logi and minilog, the UDP broadcast and the log console.</summary>
+''' <summary>The logs of logi and minilog, the UDP broadcast and the log console.</summary>
 <Collection("stand-in")>
 Public Class LogTests
     Implements IDisposable

@@ -2,8 +2,8 @@ Imports System.IO
 Imports belsania.log
 Imports Xunit
 
-''' <summary>L3, L4 and L5 against the stand-in servers: the mail of the logs, the upgrade check and
-''' the report to the log server.</summary>
+''' <summary>Against the stand-in servers: the mail of the logs, the upgrade check and the report
+''' to the log server.</summary>
 <Collection("stand-in")>
 Public Class ServerTests
 

@@ -2,8 +2,9 @@ Imports System.IO
 Imports Xunit
 
 ''' <summary>
-''' U1 to U4: the built updater started as its users start it (mono, MONO_IOMAP=all, the display of
-''' the run), in a folder of its own, against the stand-in update server.
+''' The updater's modes and its closing: the built updater started as its users start it (mono,
+''' MONO_IOMAP=all, the display of the run), in a folder of its own, against the stand-in update
+''' server.
 ''' </summary>
 <Collection("stand-in")>
 Public Class UpdaterTests
