@@ -50,14 +50,12 @@ Public Class main
         Try
             xmlFromDownload = HttpGet(srv_update)
         Catch ex As WebException
-            Dim errmsg As String = ex.Message
         End Try
 
         Dim dt_main_upgrade As DataTable = Nothing
         Try
             If xmlFromDownload.Length > 0 Then dt_main_upgrade = DataTableFromXmlString(xmlFromDownload)
         Catch ex As Exception
-            Dim errmsg As String = ex.Message
         End Try
 
         If My.Application.CommandLineArgs.Count > 0 Then
@@ -153,8 +151,7 @@ Public Class main
     End Function
 
     Public Function work_date(ByVal start_date As DateTime) As TimeSpan
-        Dim time_start As DateTime = start_date
-        Dim TimeSpent As TimeSpan = DateTime.Now.Subtract(time_start)
+        Dim TimeSpent As TimeSpan = DateTime.Now.Subtract(start_date)
         Return TimeSpent
     End Function
 
@@ -521,8 +518,8 @@ next_upgrade_file:
         rk.Close()
     End Sub
     Shared Function HttpGet(url As String) As String
-        ' If you are using .NET 4 or higher this fixes the problem.
-        ServicePointManager.SecurityProtocol = CType(3072, System.Net.SecurityProtocolType)
+        ' TLS 1.2, for this and every later request of the process.
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         ServicePointManager.Expect100Continue = True
         Dim result As String
 
@@ -552,10 +549,7 @@ next_upgrade_file:
         Dim ds As DataSet = New DataSet()
         ds.ReadXml(xreader)
 
-        Dim noevents As DataTable = New DataTable()
-        noevents = ds.Tables(0)
-
-        Return noevents
+        Return ds.Tables(0)
     End Function
 
 End Class
