@@ -30,7 +30,7 @@ Public Class loginServer
 
     Public Function SendInfo() As String
         Dim ip As String = String.Empty ' IPAddress
-        Dim os, user, comp, venc, other As String
+        Dim app, app_ver, comp, work, os_ver As String
 
         Try
             ip = get_http(ip_server)
@@ -40,13 +40,12 @@ Public Class loginServer
             ip = "0.0.0.0"
         End Try
 
-        venc = ""
-        ' os holds the application name and user the version; they are sent as app and app_ver.
+        work = ""
         ' The computer name fills both user and domain.
-        os = Me.ApplicationName
-        user = Me.ApplicationVersion
+        app = Me.ApplicationName
+        app_ver = Me.ApplicationVersion
 
-        other = My.Computer.Info.OSFullName & " - " & My.Computer.Info.OSVersion
+        os_ver = My.Computer.Info.OSFullName & " - " & My.Computer.Info.OSVersion
         comp = My.Computer.Name
         Dim domain As String = My.Computer.Name
 
@@ -54,10 +53,10 @@ Public Class loginServer
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         ' Each value is UTF-8 encoded and then Base64, so "abc" becomes "YWJj".
         Dim post_data As String = "&ip=" & Uri.EscapeDataString(StringToBase64(ip)) _
-            & "&work=" & Uri.EscapeDataString(StringToBase64(venc)) _
-            & "&app=" & Uri.EscapeDataString(StringToBase64(os)) _
-            & "&app_ver=" & Uri.EscapeDataString(StringToBase64(user)) _
-            & "&os_ver=" & Uri.EscapeDataString(StringToBase64(other)) _
+            & "&work=" & Uri.EscapeDataString(StringToBase64(work)) _
+            & "&app=" & Uri.EscapeDataString(StringToBase64(app)) _
+            & "&app_ver=" & Uri.EscapeDataString(StringToBase64(app_ver)) _
+            & "&os_ver=" & Uri.EscapeDataString(StringToBase64(os_ver)) _
             & "&user=" & Uri.EscapeDataString(StringToBase64(comp)) _
             & "&domain=" & Uri.EscapeDataString(StringToBase64(domain))
 
