@@ -135,18 +135,18 @@ Public Class minilog
         If _logType = LogTyp.PlainFile Then
             Try
                 Call CheckLogSize()
-                Dim _StackTrace As String = String.Empty
+                Dim txt_log As String = String.Empty
                 If Not IsNothing(ex) Then
-                    _StackTrace += ex.Message
+                    txt_log += ex.Message
                 End If
                 If txtInfo.Length > 0 Then
                     If IsNothing(ex) Then
-                        _StackTrace = txtInfo
+                        txt_log = txtInfo
                     Else
-                        _StackTrace = txtInfo + " [" + _StackTrace + "] "
+                        txt_log = txtInfo + " [" + txt_log + "] "
                     End If
                 End If
-                Call writeToPlainFile(_StackTrace)
+                Call writeToPlainFile(txt_log)
             Catch e As Exception
                 Console.WriteLine(e)
             End Try
@@ -179,9 +179,9 @@ Public Class minilog
         If _logType = LogTyp.PlainFile Then
             Try
                 Call CheckLogSize()
-                Dim _StackTrace As String = String.Empty
-                _StackTrace = txtInfo
-                Call writeToPlainFile(_StackTrace)
+                Dim txt_log As String = String.Empty
+                txt_log = txtInfo
+                Call writeToPlainFile(txt_log)
             Catch e As Exception
                 Console.WriteLine(e)
             End Try
@@ -215,12 +215,12 @@ Public Class minilog
     Private Function writeToXmlFile(txt_log As String, err As Exception)
         Dim sb = New StringBuilder
         Using sw = New StringWriter(sb)
-            Using xr = New XmlTextWriter(sw)
-                xr.WriteStartElement("LogInfo")
-                xr.WriteElementString("Time", DateTime.Now.ToString())
-                xr.WriteElementString("txt", txt_log)
-                xr.WriteElementString("exMessage", err.Message)
-                xr.WriteEndElement()
+            Using xmlWriter = New XmlTextWriter(sw)
+                xmlWriter.WriteStartElement("LogInfo")
+                xmlWriter.WriteElementString("Time", DateTime.Now.ToString())
+                xmlWriter.WriteElementString("txt", txt_log)
+                xmlWriter.WriteElementString("exMessage", err.Message)
+                xmlWriter.WriteEndElement()
             End Using
         End Using
 
@@ -257,16 +257,16 @@ Public Class minilog
         _body = _body + "<table border=0px>"
         For Each _File As String In Directory.GetFiles(My.Application.Info.DirectoryPath, "*")
             _body = _body + "<tr>"
-            Dim fixfile As New FileInfo(_File)
-            Dim _fileVerion As String = "0.0.0.0"
+            Dim fInfo As New FileInfo(_File)
+            Dim _fileVersion As String = "0.0.0.0"
             Try
-                If fixfile.Extension.Contains(".exe") Or fixfile.Extension.Contains(".dll") Then
-                    _fileVerion = FileVersionInfo.GetVersionInfo(_File).FileVersion.ToString
+                If fInfo.Extension.Contains(".exe") Or fInfo.Extension.Contains(".dll") Then
+                    _fileVersion = FileVersionInfo.GetVersionInfo(_File).FileVersion.ToString
                 End If
             Catch ex As Exception
             End Try
 
-            _body = _body + ControlChars.NewLine + "<td>" + fixfile.Name + "</td><td>" + _fileVerion + "</td>"
+            _body = _body + ControlChars.NewLine + "<td>" + fInfo.Name + "</td><td>" + _fileVersion + "</td>"
             _body = _body + "</tr>"
         Next
         _body = _body + "</table>"
@@ -285,9 +285,9 @@ Public Class minilog
             ' Each attachment group has its own Try, so a failing group is reported to the console
             ' and the other groups are still attached.
             For Each _File As String In Directory.GetFiles(My.Application.Info.DirectoryPath, "*.log")
-                Dim Attachmi As System.Net.Mail.Attachment
-                Attachmi = New System.Net.Mail.Attachment(_File)
-                Mail.Attachments.Add(Attachmi)
+                Dim attachment As System.Net.Mail.Attachment
+                attachment = New System.Net.Mail.Attachment(_File)
+                Mail.Attachments.Add(attachment)
             Next
         Catch ex As Exception
             Console.WriteLine("LogSendMailAttachmentsLogError:" + ex.Message)
@@ -297,9 +297,9 @@ Public Class minilog
             ' Rotated files such as "App.log.0.log" are attached above already.
             For Each _File As String In Directory.GetFiles(My.Application.Info.DirectoryPath, _appName + ".log.*")
                 If _File.EndsWith(".log") Then Continue For
-                Dim Attachmi As System.Net.Mail.Attachment
-                Attachmi = New System.Net.Mail.Attachment(_File)
-                Mail.Attachments.Add(Attachmi)
+                Dim attachment As System.Net.Mail.Attachment
+                attachment = New System.Net.Mail.Attachment(_File)
+                Mail.Attachments.Add(attachment)
             Next
         Catch ex As Exception
             Console.WriteLine("LogSendMailAttachmentsLogEnhError:" + ex.Message)
@@ -308,9 +308,9 @@ Public Class minilog
         Try
             ' Unlike the log groups, this search also descends into subdirectories.
             For Each _File As String In Directory.GetFiles(My.Application.Info.DirectoryPath, "*.xml", SearchOption.AllDirectories)
-                Dim Attachmi As System.Net.Mail.Attachment
-                Attachmi = New System.Net.Mail.Attachment(_File)
-                Mail.Attachments.Add(Attachmi)
+                Dim attachment As System.Net.Mail.Attachment
+                attachment = New System.Net.Mail.Attachment(_File)
+                Mail.Attachments.Add(attachment)
             Next
         Catch ex As Exception
             Console.WriteLine("LogSendMailAttachmentsXmlError:" + ex.Message)
@@ -318,23 +318,23 @@ Public Class minilog
 
         Console.WriteLine("LogSendMailAttachmentsXmlCound:" + Mail.Attachments.Count.ToString())
 
-        ' noerror is True after a failed send. Only an SmtpException sets it; any other exception
+        ' errorFlag is True after a failed send. Only an SmtpException sets it; any other exception
         ' leaves the method.
-        Dim noerror As Boolean = False
+        Dim errorFlag As Boolean = False
 
 
         Try
             'Send mail
             Smtp.Send(Mail)
             Console.WriteLine("LogSendMailUsingSslOK")
-            noerror = False
+            errorFlag = False
         Catch ex As SmtpException
-            noerror = True
+            errorFlag = True
             Me.dodaj(ex, "ERR_SEND_LOGS")
             Console.WriteLine("LogSendMailUsingSslError:" + ex.Message)
         End Try
 
-        If noerror Then
+        If errorFlag Then
             Try
                 'Send mail
                 Console.WriteLine("LogSendMailUsingPlainAuth")
@@ -345,9 +345,9 @@ Public Class minilog
                 Smtp.Port = 465
 
                 Smtp.Send(Mail)
-                noerror = False
+                errorFlag = False
             Catch ex As SmtpException
-                noerror = True
+                errorFlag = True
                 Me.dodaj(ex, "ERR_SEND_LOGS_465")
                 Console.WriteLine("LogSendMailUsingPlainAuthError: " + ex.Message)
             End Try
@@ -355,7 +355,7 @@ Public Class minilog
         ' The attachments hold the mailed files open until they are disposed.
         Mail.Attachments.Dispose()
         ' When both attempts fail, the method returns False and leaves every log file in place.
-        If noerror Then
+        If errorFlag Then
             Return False
         End If
 
