@@ -15,7 +15,7 @@ Public Class logi
     Private _logWriteToOutput As Boolean = False
     Private _appName As String = ""
 
-    Sub New(ByVal AppPatch As String, ByVal AppName As String, Optional ByVal LogType As LogTyp = file.logi.LogTyp.PlainFile, Optional ByVal MaxLogSizeInBytes As Long = 1024 * 512)
+    Sub New(ByVal AppPatch As String, ByVal AppName As String, Optional ByVal LogType As LogTyp = LogTyp.PlainFile, Optional ByVal MaxLogSizeInBytes As Long = 1024 * 512)
         _appName = AppName
         patch = AppPatch
         _log_file = AppName
@@ -150,9 +150,9 @@ Public Class logi
     Private Function writeToXmlFile(ByVal txt_log As String, ByVal err As Exception)
 
         ' Create a string builder.
-        Dim stringwriter As StringBuilder = New StringBuilder()
+        Dim sb As StringBuilder = New StringBuilder()
         ' Wrap an XmlTextWriter around the StringWriter.
-        Using writer As StringWriter = New StringWriter(stringwriter)
+        Using writer As StringWriter = New StringWriter(sb)
             Using xmlWriter As XmlTextWriter = New XmlTextWriter(writer)
                 ' Each call appends a separate LogInfo element. The file is a series of fragments
                 ' rather than one XML document with a single root.
@@ -166,7 +166,7 @@ Public Class logi
         ' Add to the file.
         Using sw As StreamWriter = New StreamWriter(_log_file, True, System.Text.Encoding.Default)
             ' Encoding.Default is the system's ANSI code page, not UTF-8.
-            sw.WriteLine(stringwriter.ToString())
+            sw.WriteLine(sb.ToString())
         End Using
 
         Return True

@@ -161,8 +161,8 @@ Public Class minilog
     ''' rotated.
     ''' </summary>
     Private Function writeToXmlFile(txt_log As String, err As Exception)
-        Dim SW As StringBuilder = New StringBuilder()
-        Using writer As New StringWriter(SW)
+        Dim sb As StringBuilder = New StringBuilder()
+        Using writer As New StringWriter(sb)
             Using xmlWriter As New XmlTextWriter(writer)
                 xmlWriter.WriteStartElement("LogInfo")
                 xmlWriter.WriteElementString("Time", DateTime.Now.ToString)
@@ -172,7 +172,7 @@ Public Class minilog
             End Using
         End Using
         Using fileWriter As System.IO.StreamWriter = New IO.StreamWriter(_log_file, True, Encoding.Default)
-            fileWriter.WriteLine(SW.ToString())
+            fileWriter.WriteLine(sb.ToString())
         End Using
         Return True
     End Function
