@@ -89,10 +89,9 @@ Public Class logi
         Dim bFile As System.IO.FileInfo = New System.IO.FileInfo(_log_file)
 
         If (bFile.Exists) Then
-            Dim lenght As Long = bFile.Length
             ' The test is strictly greater, and it runs before the write, so a file can pass the
             ' limit by one entry.
-            If lenght > _logSizeLimit Then
+            If bFile.Length > _logSizeLimit Then
 
                 For i = 0 To _logMaxFiles
                     If (Not File.Exists(_log_file & "." & i.ToString & ".log")) Then

@@ -48,10 +48,10 @@ Public Class upgrade
             Try
                 ' The server version is taken from the second column of the first row of the
                 ' downloaded table.
-                Dim NowVersion As Version = New Version(XmlDataTable.Rows(0).Item(1).ToString)
+                Dim ServerVersion As Version = New Version(XmlDataTable.Rows(0).Item(1).ToString)
                 Dim LocalVersion As Version = New Version(ApplicationVersion)
 
-                If LocalVersion < NowVersion Then
+                If LocalVersion < ServerVersion Then
                     Return True
                 End If
             Catch ex As Exception
