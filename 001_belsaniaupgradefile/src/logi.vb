@@ -121,9 +121,7 @@ Public Class logi
             'plain file
             Try
                 CheckLogSize()
-                Dim tmp As String = String.Empty
-                tmp = txtInfo
-                writeToPlainFile(tmp)
+                writeToPlainFile(txtInfo)
             Catch err As Exception
                 Console.WriteLine(err)
             End Try

@@ -132,9 +132,7 @@ Public Class minilog
         If _logType = LogTyp.PlainFile Then
             Try
                 CheckLogSize()
-                Dim str As String = String.Empty
-                str = txtInfo
-                writeToPlainFile(str)
+                writeToPlainFile(txtInfo)
             Catch e As Exception
                 Console.WriteLine(e)
             End Try

@@ -168,11 +168,7 @@ Public Class logi
 
             Try
                 Call CheckLogSize()
-                Dim txt_log As String = String.Empty
-
-                txt_log = txtInfo
-
-                Call writeToPlainFile(txt_log)
+                Call writeToPlainFile(txtInfo)
 
             Catch e As Exception
                 Console.WriteLine(e)

@@ -179,9 +179,7 @@ Public Class minilog
         If _logType = LogTyp.PlainFile Then
             Try
                 Call CheckLogSize()
-                Dim txt_log As String = String.Empty
-                txt_log = txtInfo
-                Call writeToPlainFile(txt_log)
+                Call writeToPlainFile(txtInfo)
             Catch e As Exception
                 Console.WriteLine(e)
             End Try
